@@ -17,6 +17,10 @@ Public Class OrderProcessReport
 	Public Const MYSQL_FRIDAY As Integer = 6
 	Public Const MYSQL_SATURDAY As Integer = 7
 
+	' The submit time in seconds from midnight of the order date, so that an item sent after
+	' midnight counts past 86400, where the end bound of a window that crosses midnight lies.
+	Private Const SUBMIT_SECOND_OF_ORDER_DATE As String = "((To_Days(SubmitOrderDateTime) - To_Days(OrderDate)) * 86400 + Time_To_Sec(SubmitOrderDateTime))"
+
 	' ****************************************************************************************************************
 	'  PART1 : Order Process Average Report
 	' ****************************************************************************************************************
@@ -490,7 +494,7 @@ Public Class OrderProcessReport
             If viewStartTime > viewEndTime Then
                 stdViewEndTime = stdViewEndTime + 86400
             End If
-            stdWhere = " AND Time_To_Sec(SubmitOrderDateTime) >= " & stdViewStartTime & " AND Time_To_Sec(SubmitOrderDateTime) <= " & stdViewEndTime
+            stdWhere = " AND " & SUBMIT_SECOND_OF_ORDER_DATE & " >= " & stdViewStartTime & " AND " & SUBMIT_SECOND_OF_ORDER_DATE & " <= " & stdViewEndTime
 
         Else
             stdWhere = ""
@@ -969,8 +973,8 @@ Public Class OrderProcessReport
             If orderStartTime > orderEndTime Then
                 stdViewEndTime = stdViewEndTime + 86400
             End If
-            stdWhere = " AND Time_To_Sec(SubmitOrderDateTime) >= " & stdViewStartTime & " AND " & _
-                        " Time_To_Sec(SubmitOrderDateTime) <= " & stdViewEndTime
+            stdWhere = " AND " & SUBMIT_SECOND_OF_ORDER_DATE & " >= " & stdViewStartTime & " AND " & _
+                        SUBMIT_SECOND_OF_ORDER_DATE & " <= " & stdViewEndTime
 
         Else
             stdWhere = ""
