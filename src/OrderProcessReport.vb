@@ -179,7 +179,7 @@ Public Class OrderProcessReport
                     If dtAllAvgTime.Rows(rowIdx)("ProductID") = 0 And dtDayOfWeekAvgTime.Rows(i)("ProductID") = 0 _
                         And dtAllAvgTime.Rows(rowIdx)("ProductName") = dtDayOfWeekAvgTime.Rows(i)("ProductName") Then
                         isSameProduct = True
-                    ElseIf dtAllAvgTime.Rows(rowIdx)("ProductID") = dtDayOfWeekAvgTime.Rows(i)("ProductID") Then
+                    ElseIf dtAllAvgTime.Rows(rowIdx)("ProductID") <> 0 And dtAllAvgTime.Rows(rowIdx)("ProductID") = dtDayOfWeekAvgTime.Rows(i)("ProductID") Then
                         isSameProduct = True
                     Else
                         If isSameProduct = True Then Exit For
@@ -592,7 +592,7 @@ Public Class OrderProcessReport
             ' ProductID 0 rows have no match in Products, so the joined select drops them. This
             ' UNION adds them back under group and dept -1, but only when no group or dept filter
             ' is set.
-            sSQL = sSQL & " UNION Select -1, '', 'Other Product', -1, '', 'Orther Product', " & _
+            sSQL = sSQL & " UNION Select -1, '', 'Other Product', -1, '', 'Other Product', " & _
                               "sp.ProductID, '', sp.ProductName, " & _
                                " sp.TotalProductAmount, sp.TotalProcessTime, " & _
                                "(sp.TotalProcessTime / sp.TotalProductAmount)  as AverageProcessTime " & _
