@@ -1085,8 +1085,9 @@ Public Class OrderProcessReport
         End If
 
         ' This Order by covers both halves of the UNION. The display loop groups rows only by
-        ' comparing each row with the one before it, so it depends on this order.
-        sSQL = sSQL & " Order by ReceiptYear, ReceiptMonth, ReceiptID, ProductID, SubmitOrderDateTime, ProcessID, SubProcessID "
+        ' comparing each row with the one before it, so it depends on this order. TransactionID
+        ' and ComputerID keep the rows of transactions without a receipt (all 0) apart.
+        sSQL = sSQL & " Order by ReceiptYear, ReceiptMonth, ReceiptID, TransactionID, ComputerID, ProductID, SubmitOrderDateTime, ProcessID, SubProcessID "
 
         dtListOfOrder = dbUtil.List(sSQL, objCnn)
 

@@ -43,12 +43,16 @@ Public Class ListByTransactionReportTests
         Using objCnn As MySqlConnection = OpenCleanDatabase()
             AddTransaction(objCnn, 1, 42, closeComputerID:=3)
             AddTransaction(objCnn, 2, 0)
+            AddTransaction(objCnn, 3, 0)
             AddItem(objCnn, 1, 101, "Steak", 1, #12/14/2026 12:00:00 PM#, #12/14/2026 12:10:00 PM#)
             AddItem(objCnn, 2, 102, "Burger", 1, #12/14/2026 12:00:00 PM#, #12/14/2026 12:10:00 PM#)
+            AddItem(objCnn, 2, 111, "Cake", 1, #12/14/2026 12:00:00 PM#, #12/14/2026 12:10:00 PM#)
+            AddItem(objCnn, 3, 102, "Burger", 1, #12/14/2026 12:00:00 PM#, #12/14/2026 12:10:00 PM#)
 
-            Assert.Equal({"N/A", "RC2612/00042"}, Lines(RunReport(objCnn), "ReceiptNumber"))
+            ' Transactions without a receipt stay apart, each with its own N/A.
+            Assert.Equal({"N/A|Burger", "|Cake", "N/A|Burger", "RC2612/00042|Steak"}, Lines(RunReport(objCnn), "ReceiptNumber", "ProductName"))
             Execute(objCnn, "Update Property Set FrontSystemType = @p0", 1)
-            Assert.Equal({"N/A", "KC2612/00042"}, Lines(RunReport(objCnn), "ReceiptNumber"))
+            Assert.Equal({"N/A", "", "N/A", "KC2612/00042"}, Lines(RunReport(objCnn), "ReceiptNumber"))
         End Using
     End Sub
 
