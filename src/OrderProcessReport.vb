@@ -201,26 +201,22 @@ Public Class OrderProcessReport
                             totalProcessTime = 0
                         End If
 
-                        ' The variable names run one day ahead of MySQL numbering. Case 1 is MySQL
-                        ' Sunday but is kept in monData, and Case 7 is Saturday but is kept in
-                        ' sunData. The shifted argument list in the Insert call below puts each
-                        ' value into the correct column.
                         Select Case dtDayOfWeekAvgTime.Rows(i)("DayOfWeek")
-                            Case 1
+                            Case MYSQL_SUNDAY
+                                sunData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
+                            Case MYSQL_MONDAY
                                 monData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
-                            Case 2
+                            Case MYSQL_TUEDAY
                                 tueData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
-                            Case 3
+                            Case MYSQL_WEDNESDAY
                                 wedData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
-                            Case 4
+                            Case MYSQL_THURSDAY
                                 thurData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
-                            Case 5
+                            Case MYSQL_FRIDAY
                                 friData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
 
-                            Case 6
+                            Case MYSQL_SATURDAY
                                 satData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
-                            Case 7
-                                sunData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
 
                         End Select
 
@@ -242,14 +238,11 @@ Public Class OrderProcessReport
 
                 totalAvgData = CalculateAverageTimeAndConvertToMinuteStringFormat(totalProductAmount, totalProcessTime)
 
-                ' The day strings are passed one position over. The Sunday parameter gets monData,
-                ' which holds DAYOFWEEK 1, so each column lines up with MySQL numbering. If the
-                ' Select Case above changes, change this argument order with it.
                 Call InsertDataInOrderProcessAverageReport(dtReport, _
                         CType(dtAllAvgTime.Rows(rowIdx)("ProductGroupID"), Integer), CType(dtAllAvgTime.Rows(rowIdx)("ProductGroupCode"), String), CType(dtAllAvgTime.Rows(rowIdx)("ProductGroupName"), String), _
                         CType(dtAllAvgTime.Rows(rowIdx)("ProductDeptID"), Integer), CType(dtAllAvgTime.Rows(rowIdx)("ProductDeptCode"), String), CType(dtAllAvgTime.Rows(rowIdx)("ProductDeptName"), String), _
                         CType(dtAllAvgTime.Rows(rowIdx)("ProductID"), Integer), CType(dtAllAvgTime.Rows(rowIdx)("ProductCode"), String), CType(dtAllAvgTime.Rows(rowIdx)("ProductName"), String), _
-                        monData, tueData, wedData, thurData, friData, satData, sunData, _
+                        sunData, monData, tueData, wedData, thurData, friData, satData, _
                         totalAvgData)
             Next
         Catch Excep As Exception
