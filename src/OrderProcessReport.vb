@@ -410,7 +410,7 @@ Public Class OrderProcessReport
     ''' tables are named with the cleaned reportID, so runs with different IDs do not collide.
     ''' </summary>
     Private Shared Function GetOrderProcessAverageTime(ByVal dbUtil As POSControl.CDBUtil, ByVal objCnn As MySqlClient.MySqlConnection, _
-                ByVal reportID As String, ByVal productLevelID As Integer, ByVal saleDateFrom As Date, ByVal saleDateTo As Date, _
+                ByVal reportID As String, ByVal productLevelID As Integer, ByVal orderDateFrom As Date, ByVal orderDateTo As Date, _
                 ByVal viewDayOfWeek As String, ByVal isViewTimeBetween As Boolean, ByVal viewStartTime As Date, ByVal viewEndTime As Date, _
                  ByVal productGroupID As Integer, ByVal productDeptID As Integer, _
                 ByVal isDisplayTopAverage As Boolean, ByVal noDisplayRecord As Integer, _
@@ -425,8 +425,8 @@ Public Class OrderProcessReport
 
         Dim sSQL As String
 
-        Dim stlFromDate As String
-        Dim stlToDate As String
+        Dim stdFinishSecond As String
+        Dim stdSubmitSecond As String
 
         Dim stdCal As String
         Dim stdWhere As String
@@ -444,8 +444,8 @@ Public Class OrderProcessReport
         End If
 
         ' Convert Search Date To Standard Date
-        stdDateFrom = FormatDateForMySQL(saleDateFrom)
-        stdDateTo = FormatDateForMySQL(saleDateTo)
+        stdDateFrom = FormatDateForMySQL(orderDateFrom)
+        stdDateTo = FormatDateForMySQL(orderDateTo)
 
         ' The work table is dropped before it is created. This clears rows left by an earlier run
         ' with the same reportID that stopped before the cleanup at the end.
@@ -471,12 +471,12 @@ Public Class OrderProcessReport
         ' Finish time is counted in seconds from midnight of the submit day. For example, a submit
         ' at 23:50:00 that finishes at 00:05:00 the next day gives 1 * 86400 + 300 = 86700.
         ' Subtracting the submit's 85800 gives a ProcessTime of 900 seconds.
-        stlFromDate = "(((To_Days(FinishDateTime) - To_Days(SubmitOrderDateTime)) * 86400) +  Time_To_Sec(FinishDateTime)) "
-        stlToDate = "Time_To_Sec(SubmitOrderDateTime)"
+        stdFinishSecond = "(((To_Days(FinishDateTime) - To_Days(SubmitOrderDateTime)) * 86400) +  Time_To_Sec(FinishDateTime)) "
+        stdSubmitSecond = "Time_To_Sec(SubmitOrderDateTime)"
 
         ' These three expressions must stay in the order of the target columns SubmitSecond,
         ' FinishSecond and ProcessTime.
-        stdCal = stlToDate & ", " & stlFromDate & ", " & stlFromDate & " - " & stlToDate
+        stdCal = stdSubmitSecond & ", " & stdFinishSecond & ", " & stdFinishSecond & " - " & stdSubmitSecond
 
         If isViewTimeBetween = True Then
             stdViewStartTime = ConvertTimeToSecond(viewStartTime)
@@ -919,8 +919,8 @@ Public Class OrderProcessReport
 
         Dim stdOrderDate As String
 
-        Dim stlFromDate As String
-        Dim stlToDate As String
+        Dim stdFinishSecond As String
+        Dim stdSubmitSecond As String
 
         Dim stdCal As String
         Dim stdWhere As String
@@ -954,10 +954,10 @@ Public Class OrderProcessReport
 
         ' Same finish-in-seconds expression as in the average report. Here only the difference,
         ' the ProcessTime, is stored.
-        stlFromDate = "(((To_Days(FinishDateTime) - To_Days(SubmitOrderDateTime)) * 86400) +  Time_To_Sec(FinishDateTime)) "
-        stlToDate = "Time_To_Sec(SubmitOrderDateTime)"
+        stdFinishSecond = "(((To_Days(FinishDateTime) - To_Days(SubmitOrderDateTime)) * 86400) +  Time_To_Sec(FinishDateTime)) "
+        stdSubmitSecond = "Time_To_Sec(SubmitOrderDateTime)"
 
-        stdCal = stlFromDate & " - " & stlToDate
+        stdCal = stdFinishSecond & " - " & stdSubmitSecond
 
         If isSearchTimeBetween = True Then
             stdViewStartTime = ConvertTimeToSecond(orderStartTime)
@@ -1041,15 +1041,15 @@ Public Class OrderProcessReport
         End If
 
         If productGroupID <> -1 Then
-            stlFromDate = " AND pg.ProductGroupID = " & productGroupID & " "
+            stdFinishSecond = " AND pg.ProductGroupID = " & productGroupID & " "
         Else
-            stlFromDate = " "
+            stdFinishSecond = " "
         End If
 
         If productID <> -1 Then
-            stlToDate = " AND p.ProductID = " & productID & " "
+            stdSubmitSecond = " AND p.ProductID = " & productID & " "
         Else
-            stlToDate = " "
+            stdSubmitSecond = " "
         End If
 
         ' The inner joins keep only items whose transaction is in the selection table and whose
@@ -1062,7 +1062,7 @@ Public Class OrderProcessReport
                 " p.ProductDeptID = pd.ProductDeptID INNER JOIN ProductGroup pg ON " & _
                 " pd.ProductGroupID = pg.ProductGroupID INNER JOIN SelectTransactionProcessForListByTransactionReport" & reportID & " ot ON " & _
                 " sp.TransactionID = ot.TransactionID AND sp.ComputerID = ot.ComputerID " & _
-                " LEFT OUTER JOIN Staffs s ON s.StaffID = sp.SubmitOrderStaffID Where sp.ProductID <> 0 " & stdOrderDate & stlFromDate & stlToDate
+                " LEFT OUTER JOIN Staffs s ON s.StaffID = sp.SubmitOrderStaffID Where sp.ProductID <> 0 " & stdOrderDate & stdFinishSecond & stdSubmitSecond
 
         If productGroupID = -1 And productDeptID = -1 And productID = -1 Then
             ' UNION matches columns by position. These literals must stay aligned one-for-one with
