@@ -53,12 +53,12 @@ Public Class OrderProcessReport
         Return dtResult
     End Function
 
-    Private Shared Function InsertDataInOrderProcessAverageReport(ByRef dtReport As DataTable, _
+    Private Shared Sub InsertDataInOrderProcessAverageReport(ByRef dtReport As DataTable, _
         ByVal groupID As Integer, ByVal groupCode As String, ByVal groupName As String, _
         ByVal deptID As Integer, ByVal deptCode As String, ByVal deptName As String, _
         ByVal productID As Integer, ByVal productCode As String, ByVal productName As String, _
         ByVal sunData As String, ByVal monData As String, ByVal tueData As String, ByVal wedData As String, _
-        ByVal thurData As String, ByVal friData As String, ByVal satData As String, ByVal totalAvgData As String) As Integer
+        ByVal thurData As String, ByVal friData As String, ByVal satData As String, ByVal totalAvgData As String)
 
         Dim NewRow As DataRow
         NewRow = dtReport.NewRow()
@@ -85,7 +85,7 @@ Public Class OrderProcessReport
         NewRow("TotalAverageTime") = totalAvgData
 
         dtReport.Rows.Add(NewRow)
-    End Function
+    End Sub
 
     Private Shared Function CalculateAverageTimeAndConvertToMinuteStringFormat(ByVal totalProductAmount As Decimal, ByVal totalProcessTime As Integer) As String
 
@@ -655,7 +655,7 @@ Public Class OrderProcessReport
         Return dtResult
     End Function
 
-    Private Shared Function InsertDataInListOfOrderProcessReport(ByRef dtReport As DataTable, _
+    Private Shared Sub InsertDataInListOfOrderProcessReport(ByRef dtReport As DataTable, _
         ByVal transID As Integer, ByVal transComID As Integer, ByVal receiptNo As String, _
         ByVal groupID As Integer, ByVal groupCode As String, ByVal groupName As String, _
         ByVal deptID As Integer, ByVal deptCode As String, ByVal deptName As String, _
@@ -663,7 +663,7 @@ Public Class OrderProcessReport
         ByVal tableID As Integer, ByVal tableName As String, ByVal totalAmount As String, _
         ByVal processNo As String, ByVal processAmount As String, _
         ByVal startTime As String, ByVal finishTime As String, ByVal processTime As String, _
-        ByVal submitStaffName As String) As Integer
+        ByVal submitStaffName As String)
 
         Dim NewRow As DataRow
         NewRow = dtReport.NewRow()
@@ -695,7 +695,7 @@ Public Class OrderProcessReport
         NewRow("SubmitStaffName") = submitStaffName
 
         dtReport.Rows.Add(NewRow)
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Builds the per-transaction item list for one order date into dtReport, which is always
