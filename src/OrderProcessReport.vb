@@ -110,8 +110,8 @@ Public Class OrderProcessReport
         Dim theMinute As Integer = remainSecondHH \ 60
         Dim remainSecondMM As Integer = remainSecondHH Mod 60
         Dim resultTime = ""
-        If theHour > 0 Then resultTime = resultTime & CType(theHour, String) & ":"
-        resultTime = resultTime & CType(theMinute, String) & ":" & Format(remainSecondMM, "00")
+        If theHour > 0 Then resultTime = resultTime & theHour & ":"
+        resultTime = resultTime & theMinute & ":" & Format(remainSecondMM, "00")
         Return resultTime
     End Function
 
