@@ -22,7 +22,7 @@ Public Class OrderProcessReport
 	Private Const SUBMIT_SECOND_OF_ORDER_DATE As String = "((To_Days(SubmitOrderDateTime) - To_Days(OrderDate)) * 86400 + Time_To_Sec(SubmitOrderDateTime))"
 
 	' ****************************************************************************************************************
-	'  PART1 : Order Process Average Report
+	'  Order Process Average Report
 	' ****************************************************************************************************************
 
     Private Shared Function CreateDataTableForOrderProcessAverageReport() As DataTable
@@ -618,7 +618,7 @@ Public Class OrderProcessReport
     End Function
 
     ' ****************************************************************************************************************
-    '  PART2 : List Of Order Processing By Transaction Report
+    '  List Of Order Processing By Transaction Report
     ' ****************************************************************************************************************
 
     Private Shared Function CreateDataTableForListOfOrderProcessReport() As DataTable
