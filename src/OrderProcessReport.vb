@@ -275,7 +275,7 @@ Public Class OrderProcessReport
     ''' orderType 0 sorts by ID, 1 by code, name and ID, and 2 by name and ID. Only these three
     ''' values complete the Order by clause.
     ''' </summary>
-    Private Shared Sub CreateProductOrderingTempTable(ByVal dbUtil As PosControl.CDBUtil, _
+    Private Shared Sub CreateProductOrderingTempTable(ByVal dbUtil As POSControl.CDBUtil, _
                 ByVal objCnn As MySqlClient.MySqlConnection, ByVal shopID As Integer, ByVal reportID As Integer, _
                                 ByVal orderType As Integer)
         ' Drop Product Group 
@@ -390,7 +390,7 @@ Public Class OrderProcessReport
     ''' <summary>
     ''' Drops the three work tables that CreateProductOrderingTempTable created for this reportID.
     ''' </summary>
-    Private Shared Sub DropProductOrderingTempTable(ByVal dbUtil As PosControl.CDBUtil, _
+    Private Shared Sub DropProductOrderingTempTable(ByVal dbUtil As POSControl.CDBUtil, _
                     ByVal objCnn As MySqlClient.MySqlConnection, ByVal reportID As Integer)
         ' Drop Product Group 
         Dim sSQL As String = "Drop Table If Exists OrderProcessProductGroupOrdering" & reportID & ";"
